@@ -573,9 +573,7 @@ Module FileAccess
 
             'Begin combining words and writing Hex file blocks
             Counter = 0
-            ' At least two data records are needed here; with fewer, HEXfileData(1) is out of
-            ' range.
-            PrevAddress = HEXfileData(1).address And &HFFFF00&
+            PrevAddress = HEXfileData(0).address And &HFFFF00&
             writeBuffer = True
 
             Do While Counter < UBound(HEXfileData) + 1

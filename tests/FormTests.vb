@@ -1,0 +1,70 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class FormTests
+    ''' <summary>
+    ''' Two instructions of program memory at 0, a row at &amp;H2800, two Data EE words and a
+    ''' configuration word, with the extended addresses that place them.
+    ''' </summary>
+    Public Shared ReadOnly Program As Integer()() = {
+        New Integer() {4, 0, 0, 0},
+        New Integer() {0, 0, &H0, &H14, &H4, &H0, &H0, &H0, &H0, &H0},
+        New Integer() {0, &H2800, &H11, &H22, &H33, &H0, &H44, &H55, &H66, &H0, &H77, &H88, &H99, &H0, &HAA, &HBB, &HCC, &H0},
+        New Integer() {4, 0, 0, &HFF},
+        New Integer() {0, &HFC00, &H12, &H34, 0, 0, &H56, &H78, 0, 0, &HFF, &HFF, 0, 0, &HFF, &HFF, 0, 0},
+        New Integer() {4, 0, 1, &HF0},
+        New Integer() {0, 0, &HCF, &H3F, 0, 0},
+        New Integer() {1, 0}}
+
+    <Fact>
+    Public Sub StartListsDevicesAndNotConnected()
+        Ui.Run(Sub()
+                   Dim f = Ui.NewMainForm()
+                   Assert.Equal("Not connected...", f.Status.Text)
+                   Assert.Equal({"Auto Detect Device", "RFXlan", "RFXtrx", "RFXtrxX", "RFXmtr"}, f.Cm_DevList.Items.Cast(Of String).ToArray())
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ImportWritesTheThreeDataFiles()
+        Ui.Run(Sub()
+                   Ui.NewMainForm()
+                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(Ui.WriteHexFile("import.hex", Program)))
+                   Dim progmem = File.ReadAllLines(Ui.DataFile("progmem.txt"))
+                   Assert.Equal(32, progmem.Length)
+                   Assert.Equal("000000 00 14 04 00 00 00 00 00 FF FF FF 00 FF FF FF 00 ", progmem(0))
+                   Assert.Equal("002800 11 22 33 00 44 55 66 00 77 88 99 00 AA BB CC 00 ", progmem(16))
+                   Assert.Equal({"FFFC00 12 34 00 00 56 78 00 00 FF FF 00 00 FF FF 00 00 "}, File.ReadAllLines(Ui.DataFile("eedata.txt")))
+                   Assert.Equal({"1F00000 CF 3F 00 00 "}, File.ReadAllLines(Ui.DataFile("config.txt")))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ImportRefusesABadChecksum()
+        Ui.Run(Sub()
+                   Dim hexFile = Ui.WriteHexFile("bad.hex", Program)
+                   Dim shown As List(Of String)
+                   File.WriteAllText(hexFile, File.ReadAllText(hexFile).Replace(":10280000", ":10280001"))
+                   Ui.NewMainForm()
+                   shown = Ui.Answering("OK", Nothing, Sub() Assert.Equal(-3S, QuaraVia.FileAccess.ImportP24HEXFile(hexFile)))
+                   Assert.Equal({"-3"}, shown)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClearEmptiesTheMessageBox()
+        Ui.Run(Sub()
+                   Dim f = Ui.NewMainForm()
+                   f.btnClear.PerformClick()
+                   Assert.Equal("", f.txtBox.Text)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TypingAnIPSelectsTCP()
+        Ui.Run(Sub()
+                   Dim f = Ui.NewMainForm()
+                   f.IPnumber.Text = "127.0.0.1"
+                   Assert.True(f.RadioButtonTCP.Checked)
+               End Sub)
+    End Sub
+End Class
