@@ -45,6 +45,7 @@ Public Class StandInBoard
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Ui.CloseMainForms()
         Board.Kill()
         Board.Dispose()
     End Sub

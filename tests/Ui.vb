@@ -47,6 +47,18 @@ Public Module Ui
         Return f
     End Function
 
+    ''' <summary>
+    ''' Closes the program's windows as a user does: a connected one sends the board to run mode
+    ''' and closes its link, which ends its TCP receive chain.
+    ''' </summary>
+    Public Sub CloseMainForms()
+        Run(Sub()
+                For Each f In Application.OpenForms.OfType(Of QuaraVia.Form1).ToArray()
+                    f.Close()
+                Next
+            End Sub)
+    End Sub
+
     Public Function DataFile(ByVal name As String) As String
         Return Path.Combine(QuaraVia.My.MyProject.Application.Info.DirectoryPath, name)
     End Function
