@@ -28,6 +28,8 @@ Partial Class Form1
         Me.ToolStripSeparator3 = New System.Windows.Forms.ToolStripSeparator
         Me.ButtonConnect = New System.Windows.Forms.ToolStripButton
         Me.ButtonOpenHexFile = New System.Windows.Forms.ToolStripButton
+        Me.ButtonSaveHexFile = New System.Windows.Forms.ToolStripButton
+        Me.ButtonClearMem = New System.Windows.Forms.ToolStripButton
         Me.ButtonWrite = New System.Windows.Forms.ToolStripButton
         Me.ToolStripSeparator4 = New System.Windows.Forms.ToolStripSeparator
         Me.ButtonGo = New System.Windows.Forms.ToolStripButton
@@ -54,7 +56,7 @@ Partial Class Form1
         '
         'ToolStrip1
         '
-        Me.ToolStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ButtonAbort, Me.ToolStripSeparator3, Me.ButtonConnect, Me.ButtonOpenHexFile, Me.ButtonWrite, Me.ToolStripSeparator4, Me.ButtonGo})
+        Me.ToolStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ButtonAbort, Me.ToolStripSeparator3, Me.ButtonConnect, Me.ButtonOpenHexFile, Me.ButtonSaveHexFile, Me.ButtonClearMem, Me.ButtonWrite, Me.ToolStripSeparator4, Me.ButtonGo})
         Me.ToolStrip1.Location = New System.Drawing.Point(0, 0)
         Me.ToolStrip1.Name = "ToolStrip1"
         Me.ToolStrip1.Size = New System.Drawing.Size(537, 29)
@@ -98,6 +100,26 @@ Partial Class Form1
         Me.ButtonOpenHexFile.Size = New System.Drawing.Size(28, 26)
         Me.ButtonOpenHexFile.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageAboveText
         Me.ButtonOpenHexFile.ToolTipText = "Open HEX file"
+        '
+        'ButtonSaveHexFile
+        '
+        Me.ButtonSaveHexFile.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.ButtonSaveHexFile.Image = CType(resources.GetObject("ButtonSaveHexFile.Image"), System.Drawing.Image)
+        Me.ButtonSaveHexFile.ImageScaling = System.Windows.Forms.ToolStripItemImageScaling.None
+        Me.ButtonSaveHexFile.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.ButtonSaveHexFile.Name = "ButtonSaveHexFile"
+        Me.ButtonSaveHexFile.Size = New System.Drawing.Size(28, 26)
+        Me.ButtonSaveHexFile.ToolTipText = "Save HEX file"
+        '
+        'ButtonClearMem
+        '
+        Me.ButtonClearMem.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.ButtonClearMem.Image = CType(resources.GetObject("ButtonClearMem.Image"), System.Drawing.Image)
+        Me.ButtonClearMem.ImageScaling = System.Windows.Forms.ToolStripItemImageScaling.None
+        Me.ButtonClearMem.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.ButtonClearMem.Name = "ButtonClearMem"
+        Me.ButtonClearMem.Size = New System.Drawing.Size(28, 26)
+        Me.ButtonClearMem.ToolTipText = "Clear memory"
         '
         'ButtonWrite
         '
@@ -327,6 +349,8 @@ Partial Class Form1
     End Sub
     Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
     Friend WithEvents ButtonOpenHexFile As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ButtonSaveHexFile As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ButtonClearMem As System.Windows.Forms.ToolStripButton
     Friend WithEvents ButtonAbort As System.Windows.Forms.ToolStripButton
     Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
     Friend WithEvents ButtonConnect As System.Windows.Forms.ToolStripButton

@@ -339,7 +339,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ButtonSaveHexFile_Click(ByVal sender As System.Object, ByVal eInput As System.EventArgs)
+    Private Sub ButtonSaveHexFile_Click(ByVal sender As System.Object, ByVal eInput As System.EventArgs) Handles ButtonSaveHexFile.Click
         Dim SaveFileDialog1 As New SaveFileDialog 'Declare the Input File Dialog box.
         Dim myFile As StreamWriter 'Declare an output file.
 
@@ -359,7 +359,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ButtonClearMem_Click(ByVal sender As System.Object, ByVal eInput As System.EventArgs)
+    Private Sub ButtonClearMem_Click(ByVal sender As System.Object, ByVal eInput As System.EventArgs) Handles ButtonClearMem.Click
         Dim MyFile As String
 
         'Clear program memory 

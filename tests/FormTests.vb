@@ -51,6 +51,34 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub SaveExportsTheImportedDataAsAValidHexFile()
+        Ui.Run(Sub()
+                   Dim f = Ui.NewMainForm()
+                   Dim hexFile = Ui.WriteHexFile("save.hex", Program)
+                   Dim saved = Path.Combine(Path.GetTempPath(), "saved.hex")
+                   File.Delete(saved)
+                   QuaraVia.FileAccess.ImportP24HEXFile(hexFile)
+                   Ui.Answering("OK", saved, Sub() f.ButtonSaveHexFile.PerformClick())
+                   Assert.Equal("HEX file exported...", f.Status.Text)
+                   ' The 8-byte record at 0 is saved padded to 16 bytes; every other record stays as it was.
+                   Assert.Subset(New HashSet(Of String)(File.ReadAllLines(saved)), New HashSet(Of String)(File.ReadAllLines(hexFile).Where(Function(line) Not line.StartsWith(":08"))))
+                   Assert.Equal(1S, QuaraVia.FileAccess.ValidateHEXFile(saved))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClearMemoryEmptiesTheDataFiles()
+        Ui.Run(Sub()
+                   Dim f = Ui.NewMainForm()
+                   QuaraVia.FileAccess.ImportP24HEXFile(Ui.WriteHexFile("clear.hex", Program))
+                   f.ButtonClearMem.PerformClick()
+                   For Each name In {"progmem.txt", "eedata.txt", "config.txt"}
+                       Assert.Equal(0, New FileInfo(Ui.DataFile(name)).Length)
+                   Next
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ClearEmptiesTheMessageBox()
         Ui.Run(Sub()
                    Dim f = Ui.NewMainForm()
