@@ -705,11 +705,11 @@ Module FileAccess
                     End If
                 Loop
             End If
-            ProgMemFile.Close()
-            EEDataFile.Close()
-            ConfigFile.Close()
 
         End If
+        ProgMemFile.Close()
+        EEDataFile.Close()
+        ConfigFile.Close()
 
         ' RetVal is the ValidateHEXFile result: 1 after a successful import, or the negative code
         ' that was shown.

@@ -39,14 +39,14 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub ImportRefusesABadChecksum()
+    Public Sub InvalidHexFilesAreRefused()
         Ui.Run(Sub()
-                   Dim hexFile = Ui.WriteHexFile("bad.hex", Program)
-                   Dim shown As List(Of String)
-                   File.WriteAllText(hexFile, File.ReadAllText(hexFile).Replace(":10280000", ":10280001"))
+                   Dim badChecksum = Ui.WriteHexFile("bad.hex", Program)
+                   File.WriteAllText(badChecksum, File.ReadAllText(badChecksum).Replace(":10280000", ":10280001"))
+                   Dim noEndRecord = Ui.WriteHexFile("noend.hex", Program.Take(Program.Length - 1).ToArray())
                    Ui.NewMainForm()
-                   shown = Ui.Answering("OK", Nothing, Sub() Assert.Equal(-3S, QuaraVia.FileAccess.ImportP24HEXFile(hexFile)))
-                   Assert.Equal({"-3"}, shown)
+                   Assert.Equal({"-3"}, Ui.Answering("OK", Nothing, Sub() Assert.Equal(-3S, QuaraVia.FileAccess.ImportP24HEXFile(badChecksum))))
+                   Assert.Equal({"-5"}, Ui.Answering("OK", Nothing, Sub() Assert.Equal(-5S, QuaraVia.FileAccess.ImportP24HEXFile(noEndRecord))))
                End Sub)
     End Sub
 

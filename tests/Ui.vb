@@ -32,7 +32,7 @@ Public Module Ui
                          End Try
                          done.Set()
                      End Sub)
-            Assert.True(done.Wait(180000), "UI work timed out")
+            Assert.True(done.Wait(60000), "UI work timed out")
         End Using
         If failure IsNot Nothing Then System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
@@ -80,6 +80,8 @@ Public Module Ui
 
     Private Sub AnswerDialogs(ByVal Reply As String, ByVal FileName As String, ByVal shown As List(Of String))
         For Each dialog As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            ' A dialog is answered once it is shown, so its modal loop sees the answer.
+            If Not dialog.Visible Then Continue For
             Select Case dialog.GetType.Name
                 Case "MessageBoxForm"
                     shown.Add(dialog.GetType.GetField("msgbox_text", Hidden).GetValue(dialog))
