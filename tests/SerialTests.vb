@@ -55,10 +55,7 @@ Public Class SerialTests
 
     <Fact>
     Public Sub ConnectWithNoBoardBehindTheBridgeFails()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = StandInBoard.FreePort()
         Dim bridge = StartBridge(port)
         Try
             Ui.Run(Sub() Assert.Equal("Unable to connect to device...", ConnectSerial(port).Status.Text))

@@ -9,10 +9,7 @@ Public Class StandInBoard
     Private ReadOnly Output As New List(Of String)
 
     Public Sub New(ByVal deviceCode As Integer, ByVal version As String, ByVal memorySize As String)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
         Board = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Board.exe") & """ " & Port & " " & deviceCode & " " & version & " " & memorySize) With {.UseShellExecute = False, .RedirectStandardOutput = True}}
         AddHandler Board.OutputDataReceived, Sub(sender, e)
                                                  SyncLock Output
@@ -23,6 +20,16 @@ Public Class StandInBoard
         Board.BeginOutputReadLine()
         WaitFor("Board ")
     End Sub
+
+    ''' <summary>
+    ''' A port on this machine that nothing listens on.
+    ''' </summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     ''' <summary>
     ''' Waits up to 10 s for a line that starts with text; False when none came.
