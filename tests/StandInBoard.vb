@@ -18,7 +18,7 @@ Public Class StandInBoard
                                              End Sub
         Board.Start()
         Board.BeginOutputReadLine()
-        WaitFor("Board ")
+        WaitUntil(Function(line) line.StartsWith("Board "))
     End Sub
 
     ''' <summary>
@@ -32,13 +32,18 @@ Public Class StandInBoard
     End Function
 
     ''' <summary>
-    ''' Waits up to 10 s for a line that starts with text; False when none came.
+    ''' Waits up to 10 s for the board to print the line text; False when it did not. The board
+    ''' prints before it replies, so a line can still be on its way when the program has its reply.
     ''' </summary>
     Public Function WaitFor(ByVal text As String) As Boolean
+        Return WaitUntil(Function(line) line = text)
+    End Function
+
+    Private Function WaitUntil(ByVal found As Func(Of String, Boolean)) As Boolean
         Dim dead = Now.AddSeconds(10)
         Do
             SyncLock Output
-                If Output.Any(Function(line) line IsNot Nothing AndAlso line.StartsWith(text)) Then Return True
+                If Output.Any(Function(line) line IsNot Nothing AndAlso found(line)) Then Return True
             End SyncLock
             Thread.Sleep(50)
         Loop Until Now > dead
