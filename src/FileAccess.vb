@@ -510,13 +510,14 @@ Module FileAccess
         RetVal = ValidateHEXFile(InHEXFile)  'validate hex file format before importing
         If RetVal < 0 Then
             MsgBox(RetVal)
+            HEXfileStream.Close()
 
         Else
             Dim hexbuf As String = HEXfileStream.ReadToEnd
 
-            ' Drops the last two characters and splits on CR LF. The text must end in CR LF, and
-            ' lines separated by LF alone are not split.
-            hexline = Split(Left(hexbuf, Len(hexbuf) - 2), vbCrLf)  'read file and break into lines of text (hex lines)
+            ' Drops the last character, the LF that ends the file, and splits into lines at LF with
+            ' every CR removed, so lines may end in CR LF or in LF alone.
+            hexline = Split(Replace(Left(hexbuf, Len(hexbuf) - 1), vbCr, ""), vbLf)  'read file and break into lines of text (hex lines)
             HEXfileStream.Close()
 
             ' One slot per text line is the most data records the file can hold; it is trimmed
@@ -641,6 +642,13 @@ Module FileAccess
                         For Address = 0 To extAddr - 1
                             extBuffer(Address) = Form1.HEXstr2Int(Mid(HEXfileData(Counter).data, (Address * 2) + 1 + (HEXfileData(Counter).datLen * 2), 2))
                         Next
+                        ' An empty record at the start of the next block follows this one, so the
+                        ' carried bytes go to that block even when no record of it comes next.
+                        If extAddr > 0 Then
+                            ReDim Preserve HEXfileData(UBound(HEXfileData) + 1)
+                            Array.Copy(HEXfileData, Counter + 1, HEXfileData, Counter + 2, UBound(HEXfileData) - Counter - 1)
+                            HEXfileData(Counter + 1) = New HEXDATA With {.address = PrevAddress + 256, .data = ""}
+                        End If
 
                     End If
 

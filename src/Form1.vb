@@ -449,6 +449,8 @@ Public Class Form1
         ' to ProgMemAddrH.
         shortStatus = EraseRangeDevMem(PicBootS.ProgMemAddrL, LastAddr)
         If CheckWriteStatus(shortStatus) Then
+            SetDisplayMode(MODE_DONE)
+            Cursor = Cursors.Default
             Exit Sub
         End If
         ' On a serial link the port is closed and reopened after the erase step before writing
@@ -666,8 +668,8 @@ Public Class Form1
             If RadioButtonUSB.Checked Then
                 ' An already open port is reused as is, with no reinit and no new baudrate.
                 If Not oCP.IsOpen Then
-                    PicBootS.BaudRate = CInt(GETINISetting("PIC24FBOOT", "baudrate"))
-                    If IsNumeric(PicBootS.BaudRate) Then
+                    PicBootS.BaudRate = Val(GETINISetting("PIC24FBOOT", "baudrate"))
+                    If IsNumeric(GETINISetting("PIC24FBOOT", "baudrate")) Then
                         If Not oCP.Init(PicBootS.CommPort, PicBootS.BaudRate, 500) Then
                             Status.Text = STATUS_FAILED_TO_OPEN_PORT
                             txtBox.AppendText("Failed to open port..." & vbCrLf)
@@ -871,10 +873,11 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Typing an IP address selects the TCP transport.
+    ''' Typing an IP address selects the TCP transport, unless a device is connected: its link keeps
+    ''' its transport until it is disconnected.
     ''' </summary>
     Private Sub IPnumber_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles IPnumber.TextChanged
-        If RadioButtonTCP.Checked = False Then RadioButtonTCP.Checked = True
+        If RadioButtonTCP.Checked = False And boolConnected = False Then RadioButtonTCP.Checked = True
     End Sub
 
 End Class

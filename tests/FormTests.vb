@@ -28,13 +28,25 @@ Public Class FormTests
     Public Sub ImportWritesTheThreeDataFiles()
         Ui.Run(Sub()
                    Ui.NewMainForm()
-                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(Ui.WriteHexFile("import.hex", Program)))
+                   Dim hexFile = Ui.WriteHexFile("import.hex", Program)
+                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(hexFile))
                    Dim progmem = File.ReadAllLines(Ui.DataFile("progmem.txt"))
                    Assert.Equal(32, progmem.Length)
                    Assert.Equal("000000 00 14 04 00 00 00 00 00 FF FF FF 00 FF FF FF 00 ", progmem(0))
                    Assert.Equal("002800 11 22 33 00 44 55 66 00 77 88 99 00 AA BB CC 00 ", progmem(16))
                    Assert.Equal({"FFFC00 12 34 00 00 56 78 00 00 FF FF 00 00 FF FF 00 00 "}, File.ReadAllLines(Ui.DataFile("eedata.txt")))
                    Assert.Equal({"1F00000 CF 3F 00 00 "}, File.ReadAllLines(Ui.DataFile("config.txt")))
+                   ' Lines that end in LF alone give the same data.
+                   File.WriteAllText(hexFile, File.ReadAllText(hexFile).Replace(vbCrLf, vbLf))
+                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(hexFile))
+                   Assert.Equal(progmem, File.ReadAllLines(Ui.DataFile("progmem.txt")))
+                   ' A record that runs past its 256-byte block goes on at the start of the next
+                   ' block, also when no record of that block follows.
+                   Dim row = Program(2).Skip(2)
+                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(Ui.WriteHexFile("cross.hex", {0, &H28F8}.Concat(row).ToArray(), {0, &H2AF8}.Concat(row).ToArray(), {1, 0})))
+                   Assert.Equal({"0028F0 FF FF FF 00 FF FF FF 00 11 22 33 00 44 55 66 00 ", "002900 77 88 99 00 AA BB CC 00 FF FF FF 00 FF FF FF 00 ",
+                                 "002AF0 FF FF FF 00 FF FF FF 00 11 22 33 00 44 55 66 00 ", "002B00 77 88 99 00 AA BB CC 00 FF FF FF 00 FF FF FF 00 "},
+                                File.ReadAllLines(Ui.DataFile("progmem.txt")).Where(Function(line) Not line.EndsWith(" FF FF FF 00 FF FF FF 00 FF FF FF 00 FF FF FF 00 ")))
                End Sub)
     End Sub
 
@@ -46,6 +58,8 @@ Public Class FormTests
                    Dim noEndRecord = Ui.WriteHexFile("noend.hex", Program.Take(Program.Length - 1).ToArray())
                    Ui.NewMainForm()
                    Assert.Equal({"-3"}, Ui.Answering("OK", Nothing, Sub() Assert.Equal(-3S, QuaraVia.FileAccess.ImportP24HEXFile(badChecksum))))
+                   ' The refused file is closed, so it can be mended and imported.
+                   Assert.Equal(1S, QuaraVia.FileAccess.ImportP24HEXFile(Ui.WriteHexFile("bad.hex", Program)))
                    Assert.Equal({"-5"}, Ui.Answering("OK", Nothing, Sub() Assert.Equal(-5S, QuaraVia.FileAccess.ImportP24HEXFile(noEndRecord))))
                End Sub)
     End Sub

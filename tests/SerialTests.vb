@@ -41,6 +41,8 @@ Public Class SerialTests
                            BoardTests.OpenHexFile(f, "RFXtrx433E_serial.hex")
                            f.ButtonWrite.PerformClick()
                            Assert.Equal("Finished operation...", f.Status.Text)
+                           ' Typing an IP address while connected leaves the serial link in use.
+                           f.IPnumber.Text = "127.0.0.1"
                            Ui.Answering("Yes", Nothing, Sub() f.ButtonGo.PerformClick())
                            Assert.Equal("Run mode is set...", f.Status.Text)
                        End Sub)
