@@ -395,7 +395,7 @@ Public Class Form1
                 Dim ip As String
                 Dim port As Integer
                 ip = IPnumber.Text
-                If IsNumeric(IPport.Text) Then
+                If IsNumeric(IPport.Text) AndAlso Val(IPport.Text) >= 0 AndAlso Val(IPport.Text) <= 65535 Then
                     port = IPport.Text
                 Else
                     MessageBox.Show("Enter a valid Port number", "Input Error")
