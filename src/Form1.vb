@@ -52,9 +52,9 @@ Public Class Form1
     Private client As System.Net.Sockets.TcpClient
     Public stream As System.Net.Sockets.NetworkStream
     ''' <summary>
-    ''' TCPData has indexes 0 to 1024, so BeginRead with RecBufSize (1024) bytes stays inside it.
+    ''' TCPData has indexes 0 to RecBufSize, so BeginRead with RecBufSize bytes stays inside it.
     ''' </summary>
-    Private TCPData(1024) As Byte
+    Private TCPData(RecBufSize) As Byte
     Const RecBufSize As Integer = 1024
     ''' <summary>
     ''' Ring buffer filled by ProcessReceivedChar and drained by ReadByteTCP. Indexes wrap at
@@ -69,12 +69,10 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim ComPort As String
-        Dim shortTemp As Short
         Dim port As String
         Try
             LoadDefaultXML()
-            shortTemp = 0
-            Call SetDisplayMode(shortTemp)
+            Call SetDisplayMode(MODE_NOT_CONNECTED)
             Version.Text = "QuaraVia version: " & My.Application.Info.Version.Major.ToString & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.Build.ToString & "." & My.Application.Info.Version.Revision.ToString
             Call LoadParameters()
             Status.Text = STATUS_NOT_CON
@@ -127,16 +125,16 @@ Public Class Form1
     End Sub
 
     Private Sub LoadParameters()
-        Dim shortTemp As New String(New Char() {})
+        Dim strTemp As String
 
         PicBootS.ProgMemFile = GETINISetting("PIC24FBOOT", "progmem")
         PicBootS.EEDataFile = GETINISetting("PIC24FBOOT", "eedata")
         PicBootS.ConfigFile = GETINISetting("PIC24FBOOT", "config")
         PicBootS.ErrorLogFile = GETINISetting("PIC24FBOOT", "errorlog")
-        shortTemp = GETINISetting("PIC24FBOOT", "commtimeout")
+        strTemp = GETINISetting("PIC24FBOOT", "commtimeout")
         ' A non-numeric or missing commtimeout becomes 0.
-        If IsNumeric(shortTemp) Then
-            PicBootS.CommTimeOut = CInt(shortTemp)
+        If IsNumeric(strTemp) Then
+            PicBootS.CommTimeOut = CInt(strTemp)
         Else
             PicBootS.CommTimeOut = 0
         End If
@@ -151,18 +149,18 @@ Public Class Form1
         'Get device mode from the ini file, covers previous version naming used in firmware version 3.1 or higher
         'different from the new naming topic used for the new (*.ini) file version 3.3 or higher
         'changed default value from 1 (RX mode) to 0 (TX mode)
-        shortTemp = GETINISetting("PIC24FBOOT", "devicemode")
+        strTemp = GETINISetting("PIC24FBOOT", "devicemode")
         ' Only "1" or "false" selects RX. Any other value, including a missing key, selects TX.
-        If shortTemp = "1" Or LCase(shortTemp) = "false" Then
+        If strTemp = "1" Or LCase(strTemp) = "false" Then
             PicBootS.DeviceMode = 1 'RX
         Else
             PicBootS.DeviceMode = 0 'TX
         End If
 
         'Max retry
-        shortTemp = GETINISetting("PIC24FBOOT", "maxretry")
-        If IsNumeric(shortTemp) Then
-            PicBootS.MaxRetry = CShort(shortTemp)
+        strTemp = GETINISetting("PIC24FBOOT", "maxretry")
+        If IsNumeric(strTemp) Then
+            PicBootS.MaxRetry = CShort(strTemp)
         Else
             PicBootS.MaxRetry = 0
         End If
@@ -173,8 +171,8 @@ Public Class Form1
         PicBootS.UserResetVector = HEXstr2Int("0" & GETINISetting("PIC24FBOOT", "userresetvector"))
         PicBootS.BootDelayAddr = HEXstr2Int("0" & GETINISetting("PIC24FBOOT", "bootdelay"))
         'AES encryption enable
-        shortTemp = GETINISetting("PIC24FBOOT", "AESEnable")
-        If shortTemp = "1" Or LCase(shortTemp) = "true" Then
+        strTemp = GETINISetting("PIC24FBOOT", "AESEnable")
+        If strTemp = "1" Or LCase(strTemp) = "true" Then
             PicBootS.AESEnable = True
         Else
             PicBootS.AESEnable = False
@@ -435,19 +433,16 @@ Public Class Form1
     End Sub
 
     Private Sub ButtonWrite_Click(ByVal sender As System.Object, ByVal eInput As System.EventArgs) Handles ButtonWrite.Click
-        Dim LastAddr As Integer
         Dim shortStatus As Short
         Dim pkt(0 To 255) As Byte
         Dim bolFinished As Boolean
 
         ButtonWrite.Enabled = False
         Cursor = Cursors.AppStarting
-        shortStatus = MODE_WORKING
-        SetDisplayMode(shortStatus)
-        LastAddr = CInt(PicBootS.ProgMemAddrH)
+        SetDisplayMode(MODE_WORKING)
         ' Program memory is erased over the device range loaded in ConnectToPIC, ProgMemAddrL up
         ' to ProgMemAddrH.
-        shortStatus = EraseRangeDevMem(PicBootS.ProgMemAddrL, LastAddr)
+        shortStatus = EraseRangeDevMem(PicBootS.ProgMemAddrL, PicBootS.ProgMemAddrH)
         If CheckWriteStatus(shortStatus) Then
             SetDisplayMode(MODE_DONE)
             Cursor = Cursors.Default
@@ -504,7 +499,7 @@ Public Class Form1
     End Sub
 
     Private Sub ButtonGo_Click(ByVal sender As Object, ByVal eInput As System.EventArgs) Handles ButtonGo.Click
-        Dim reply As String
+        Dim reply As DialogResult
 
         ' Run mode leaves the bootloader, so the link is closed afterwards and a new connect is
         ' needed.
@@ -544,7 +539,7 @@ Public Class Form1
     ''' log is opened with the editor from the INI file.
     ''' </summary>
     Private Function CheckWriteStatus(ByVal shortStatus As Short) As Boolean
-        Dim tmp As PlatformID
+        Dim platform As PlatformID
 
         Select Case shortStatus
             Case Is = -101
@@ -553,8 +548,8 @@ Public Class Form1
                 SetDisplayMode(MODE_DONE)
                 Cursor = Cursors.Default
                 'Open file using system editor
-                tmp = Environment.OSVersion.Platform
-                If tmp = PlatformID.Win32NT Or tmp = PlatformID.Win32S Or tmp = PlatformID.Win32Windows Or tmp = PlatformID.WinCE Then
+                platform = Environment.OSVersion.Platform
+                If platform = PlatformID.Win32NT Or platform = PlatformID.Win32S Or platform = PlatformID.Win32Windows Or platform = PlatformID.WinCE Then
                     Shell(PicBootS.EditorFile & " " & My.Application.Info.DirectoryPath & "\" & PicBootS.ErrorLogFile, AppWinStyle.NormalFocus)
                 Else
                     txtBox.AppendText("Check the ERROR.TXT file for the error list!" & vbCrLf)
@@ -587,7 +582,7 @@ Public Class Form1
         'Auto detect device is always the first device in the list
         'It queries the device id's from the device during connection
         Cm_DevList.Items.Add("Auto Detect Device")
-        For idx = RecBufSize To 19538
+        For idx = 1024 To 19538
             strTemp = GETINISetting("DEVICELIST", idx)
             If StrComp(strTemp, "") Then
                 Cm_DevList.Items.Add(strTemp)
@@ -718,7 +713,7 @@ Public Class Form1
                 PicBootS.DeviceCode = ReadDeviceID()
                 ' A device code of 0 means no answer. TCP hands cleanup to DisconnectDev, while
                 ' serial only resets the display and leaves the port open.
-                If CInt(PicBootS.DeviceCode) = 0 Then
+                If PicBootS.DeviceCode = 0 Then
                     If RadioButtonTCP.Checked Then
                         DisconnectDev()
                     Else
@@ -821,8 +816,6 @@ Public Class Form1
     ''' Closing the TCP client also ends the TCPDataReceived chain through its swallowed exception.
     ''' </summary>
     Private Sub DisconnectDev()
-        Dim shortTemp As Short
-
         AbortFlag = 0
         Application.DoEvents()
         If RadioButtonTCP.Checked Then
@@ -836,8 +829,7 @@ Public Class Form1
         Status.Text = STATUS_NOT_CON
         txtBox.AppendText("Not connected..." & vbCrLf)
         FWversion.Text = " "
-        shortTemp = MODE_NOT_CONNECTED
-        Call SetDisplayMode(shortTemp)
+        Call SetDisplayMode(MODE_NOT_CONNECTED)
         Exit Sub
 
     End Sub
