@@ -21,7 +21,7 @@ Module FileAccess
     Public Const UPPER_BYTE_MASK As UInteger = &HFF0000UI
     Public Const ROW_START_MASK As UInteger = &HFFFF00UI
     Public Const HEX_LINE_MASK As UInteger = &HFFFFF0UI
-    Public Const UPPER_BYTE_MASK2 As UInteger = &H1FF0000UI
+    Public Const UPPER_ADDRESS_MASK As UInteger = &H1FF0000UI
 
     Private m_IniFilename As String
     Public IniFilename As String = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".xml"
@@ -37,10 +37,8 @@ Module FileAccess
 
     Public Function GETINISetting(ByVal section As String, ByVal Keyname As String) As String
         Dim iniItem As XmlNode = GetItem(section, Keyname)
-        Dim ValueIn As String
         If Not IsNothing(iniItem) Then
             ' An item without a value attribute throws here, because GetNamedItem returns Nothing.
-            ValueIn = iniItem.Attributes.GetNamedItem("value").Value
             GETINISetting = iniItem.Attributes.GetNamedItem("value").Value
         Else
             GETINISetting = ""
@@ -199,7 +197,7 @@ Module FileAccess
         Dim PMfile As StreamReader = New StreamReader(My.Application.Info.DirectoryPath & "\" & PicComms.PicBootS.ProgMemFile)  'read program memory HEX data
         Dim hexCksum, Address, PrevAddress As UInt32
         Dim hexline As String
-        Dim I, J, i0 As Integer
+        Dim I As Integer
         Dim Temp As String
         ' Starting from FFFFFF means the first record emits an extended-address record unless its
         ' own upper byte is also FF.
@@ -209,7 +207,7 @@ Module FileAccess
             PrevAddress = Address
             Address = CUInt(Form1.HEXstr2Int(Mid(hexline, 1, 6))) And FULL_ADDRESS_MASK
             If (Address And UPPER_BYTE_MASK) <> (PrevAddress And UPPER_BYTE_MASK) Then  'write extended address upper byte
-                Temp = ":0200000400" & UCase(Dec2Hex(CInt((Address And UPPER_BYTE_MASK) \ CUInt(&H10000)), 2))
+                Temp = ":0200000400" & UCase(Dec2Hex(CInt((Address And UPPER_BYTE_MASK) \ &H10000UI), 2))
                 hexCksum = 0
                 For I = 0 To 5
                     hexCksum = hexCksum + CUInt(Form1.HEXstr2Int(Mid(Temp, (I * 2) + 2, 2)))
@@ -242,7 +240,7 @@ Module FileAccess
             PrevAddress = Address
             Address = CUInt(Form1.HEXstr2Int(Mid(hexline, 1, 6))) And FULL_ADDRESS_MASK
             If (Address And UPPER_BYTE_MASK) <> (PrevAddress And UPPER_BYTE_MASK) Then  'write extended address upper byte
-                Temp = ":0200000400" & Dec2Hex(CInt((Address And UPPER_BYTE_MASK) \ CUInt(&H10000)), 2)
+                Temp = ":0200000400" & Dec2Hex(CInt((Address And UPPER_BYTE_MASK) \ &H10000UI), 2)
                 hexCksum = 0
                 For I = 0 To 5
                     hexCksum = hexCksum + CUInt(Form1.HEXstr2Int(Mid(Temp, (I * 2) + 2, 2)))
@@ -272,10 +270,10 @@ Module FileAccess
             ' Configuration lines carry a 7-digit address, so their bytes start one column later,
             ' at 9 + 3*I.
             Address = CUInt(Form1.HEXstr2Int(Mid(hexline, 1, 7))) And FULL_ADDRESS_MASK
-            If (Address And UPPER_BYTE_MASK2) <> (PrevAddress And UPPER_BYTE_MASK2) Then  'write extended address upper byte
+            If (Address And UPPER_ADDRESS_MASK) <> (PrevAddress And UPPER_ADDRESS_MASK) Then  'write extended address upper byte
                 ' Configuration addresses go above 24 bits, so the wider mask and four digits are
                 ' used. For example, address 1F00000 gives the upper value 01F0.
-                Temp = ":02000004" & Dec2Hex(CInt((Address And UPPER_BYTE_MASK2) \ CUInt(&H10000)), 4)
+                Temp = ":02000004" & Dec2Hex(CInt((Address And UPPER_ADDRESS_MASK) \ &H10000UI), 4)
                 hexCksum = 0
                 For I = 0 To 5
                     hexCksum = hexCksum + CUInt(Form1.HEXstr2Int(Mid(Temp, (I * 2) + 2, 2)))
@@ -316,10 +314,9 @@ Module FileAccess
         ' instead of returning -6.
         Dim hexfile As StreamReader = New StreamReader(InHEXFile)
         Dim I, J As Integer
-        Dim hexline, hexdata As String
-        Dim firstline, datLen, HexCksum As Int16
-        Dim recType As Int16
-        Dim status As Int16
+        Dim hexline As String
+        Dim recType, datLen, HexCksum As Int16
+        Dim firstChar As Int16
         Try
 
             ChDir(My.Application.Info.DirectoryPath)  'change directory to current execution directory
@@ -334,17 +331,17 @@ Module FileAccess
             Do Until hexfile.EndOfStream
 
                 hexline = hexfile.ReadLine 'read line of hex file
-                firstline = 0S
+                recType = 0S
                 ' An empty line is treated like a space and skipped.
                 If Mid(hexline, 1, 1) = "" Then
-                    recType = 32
+                    firstChar = 32
                 Else
-                    recType = Asc(Mid(hexline, 1, 1))
+                    firstChar = Asc(Mid(hexline, 1, 1))
                 End If
 
-                Select Case recType
+                Select Case firstChar
                     Case 58  'ascii character ":" found, valid start to hex record
-                        firstline = Form1.HEXstr2Int(Mid(hexline, 8, 2))
+                        recType = Form1.HEXstr2Int(Mid(hexline, 8, 2))
                         datLen = CShort(Form1.HEXstr2Int(Mid(hexline, 2, 2)))  'calculate record data length
                         J = CInt(Form1.HEXstr2Int(Mid(hexline, 4, 4)) And LOWER_WORD_MASK) 'calculate record address
 
@@ -369,8 +366,8 @@ Module FileAccess
                         Exit Function
                 End Select
 
-                ' firstline holds the record type, and type 1 is the end-of-file record.
-                If firstline = 1 Then Exit Do  'found last line of hex file
+                ' Type 1 is the end-of-file record.
+                If recType = 1 Then Exit Do  'found last line of hex file
                 If hexfile.EndOfStream Then  'read all data without last hex line, return error message
                     ValidateHEXFile = -5S
                     hexfile.Close()
@@ -394,18 +391,18 @@ Module FileAccess
 
     Public Function ConvertHEX(ByRef InHEXFile As String, ByRef OutHEXFile As String) As Int16
         ' Creating the writer creates or empties OutHEXFile before the input is read.
-        Dim InFile As StreamWriter = New StreamWriter(OutHEXFile)
-        Dim OutFile As StreamReader = New StreamReader(InHEXFile)
+        Dim OutFile As StreamWriter = New StreamWriter(OutHEXFile)
+        Dim InFile As StreamReader = New StreamReader(InHEXFile)
         Dim hexline, hexdata As String
         Dim I As Integer
         Dim recType, datLen As Int16
         Dim addr As Integer
-        Dim kAddress As Integer
+        Dim AddrUpper As Integer
         Dim data(256) As Byte
         ChDir(My.Application.Info.DirectoryPath)  'change directory to current execution directory
 
-        Do Until OutFile.EndOfStream
-            hexline = OutFile.ReadLine 'read line of hex file
+        Do Until InFile.EndOfStream
+            hexline = InFile.ReadLine 'read line of hex file
             If Mid(hexline, 1, 1) = ":" Then
                 datLen = CShort(Form1.HEXstr2Int(Mid(hexline, 2, 2)))  'calculate record data length
                 recType = CShort(Form1.HEXstr2Int(Mid(hexline, 8, 2)))  'get record type
@@ -420,15 +417,15 @@ Module FileAccess
                         Next
 
                     Case 4  'change base address
-                        kAddress = Form1.HEXstr2Int(hexdata)
+                        AddrUpper = Form1.HEXstr2Int(hexdata)
                     Case 1  'end of file, exit loop
                         Exit Do
 
                 End Select
             End If
         Loop
-        OutFile.Close()
         InFile.Close()
+        OutFile.Close()
 
     End Function
 
@@ -439,15 +436,13 @@ Module FileAccess
     ''' </summary>
     Public Sub QuickSortHex(ByRef hexArray() As HEXDATA, ByRef inLow As Integer, ByRef inHi As Integer)
 
-        Dim pivot As String
+        Dim pivot As Integer
         Dim tmpSwap As HEXDATA
         Dim tmpLow As Integer
         Dim tmpHi As Integer
         tmpLow = inLow
         tmpHi = inHi
 
-        ' pivot holds the address as text. Comparing it with the Integer address converts it back
-        ' to a number, so the order stays numeric.
         pivot = hexArray((inLow + inHi) \ 2).address
 
 
@@ -526,19 +521,16 @@ Module FileAccess
             Address = 0
             For Counter = 0 To UBound(hexline)
                 Application.DoEvents()
-                datLen = CInt(Val("&H" & Mid(hexline(Counter), 2, 2)))  'convert and store data length
-                datLen = Form1.HEXstr2Int(Mid(hexline(Counter), 2, 2))
-                AddrLine = CInt(Val("&H" & Mid(hexline(Counter), 4, 4) & "&") And &HFFFF&)  'convert address bytes to integer
-                AddrLine = Form1.HEXstr2Int(Mid(hexline(Counter), 4, 4)) And LOWER_WORD_MASK
-                recType = CInt(Val("&H" & Mid(hexline(Counter), 8, 2)))  'convert record type into byte
-                recType = Form1.HEXstr2Int(Mid(hexline(Counter), 8, 2))
+                datLen = Form1.HEXstr2Int(Mid(hexline(Counter), 2, 2))  'convert and store data length
+                AddrLine = Form1.HEXstr2Int(Mid(hexline(Counter), 4, 4)) And LOWER_WORD_MASK  'convert address bytes to integer
+                recType = Form1.HEXstr2Int(Mid(hexline(Counter), 8, 2))  'convert record type into byte
                 tmpString = Mid(hexline(Counter), 10, datLen * 2)
                 Select Case recType
 
                     Case 0  'store address and data of this record
                         ' Full address is the last type-04 value times &H10000 plus the record
                         ' offset. For example, 0001 then 2340 gives &H12340.
-                        HEXfileData(Address).address = AddrUpper * &H10000 + (AddrLine And &HFFFF&)  'store this data line
+                        HEXfileData(Address).address = AddrUpper * &H10000 + (AddrLine And LOWER_WORD_MASK)  'store this data line
                         HEXfileData(Address).data = Mid(hexline(Counter), 10, datLen * 2)
                         HEXfileData(Address).datLen = datLen
                         Address = Address + 1  'increment record count
@@ -550,8 +542,7 @@ Module FileAccess
                     Case 3  'start segment address (not used on PC or PIC)
 
                     Case 4  'change base address
-                        AddrUpper = CInt(Val("&H" & Mid(hexline(Counter), 10, 4) & "&") And &HFFFF&)  'store high 16 bits of address
-                        AddrUpper = Form1.HEXstr2Int(Mid(hexline(Counter), 10, 4)) And LOWER_WORD_MASK
+                        AddrUpper = Form1.HEXstr2Int(Mid(hexline(Counter), 10, 4)) And LOWER_WORD_MASK  'store high 16 bits of address
 
                 End Select
             Next  'for each hex record
@@ -574,7 +565,7 @@ Module FileAccess
 
             'Begin combining words and writing Hex file blocks
             Counter = 0
-            PrevAddress = HEXfileData(0).address And &HFFFF00&
+            PrevAddress = HEXfileData(0).address And ROW_START_MASK
             writeBuffer = True
 
             Do While Counter < UBound(HEXfileData) + 1
@@ -583,7 +574,7 @@ Module FileAccess
                 ' Bits 16 to 24 of the address select the target file: 0 to 253 go to program
                 ' memory, 254 to 255 to EEPROM, and &H1F0 to configuration. Records with any other
                 ' value are written to no file.
-                AddrUpper = (HEXfileData(Counter).address And UPPER_BYTE_MASK2) \ CUInt(&H10000)  'extract extended address byte
+                AddrUpper = (HEXfileData(Counter).address And UPPER_ADDRESS_MASK) \ &H10000UI  'extract extended address byte
                 If AddrUpper >= 0 And AddrUpper <= 253 Then  'data contains program memory data
                     If HEXfileData(Counter).address - PrevAddress > 255 Then  'if address over 255 of current address, write data buffer and start new buffer
                         'write old data buffer to disk
@@ -607,7 +598,7 @@ Module FileAccess
                             writeBuffer = True
                         End If
 
-                        PrevAddress = HEXfileData(Counter).address And &HFFFF00&
+                        PrevAddress = HEXfileData(Counter).address And ROW_START_MASK
                         For Address = 0 To 255
                             If (Address + 1) Mod 4 = 0 Then
                                 hexBuffer(Address) = &H0
